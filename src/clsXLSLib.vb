@@ -78,7 +78,7 @@ Public Class clsXLSLib
                     Return Nothing
                 End If
             Else
-                ImportFile(True, True, dt, "")
+                ImportFile(True, True, dt, 1)
                 Return dt
             End If
 
