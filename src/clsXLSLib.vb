@@ -272,20 +272,20 @@ Public Class clsXLSLib
             s_Temp = UCase(GetExtension(dlg.FileName))
             If s_Temp = "XLSX" Then
                 xls.Save(dlg.FileName, TFileFormats.Xlsx)
-                If OpenFile = True Then System.Diagnostics.Process.Start(dlg.FileName)
+                If OpenFile = True Then OpenWithProgram(dlg.FileName)
             ElseIf s_Temp = "XLSM" Then
                 xls.Save(dlg.FileName, TFileFormats.Xlsm)
-                If OpenFile = True Then System.Diagnostics.Process.Start(dlg.FileName)
+                If OpenFile = True Then OpenWithProgram(dlg.FileName)
             ElseIf s_Temp = "XLS" Then
                 xls.Save(dlg.FileName, TFileFormats.Xls)
-                If OpenFile = True Then System.Diagnostics.Process.Start(dlg.FileName)
+                If OpenFile = True Then OpenWithProgram(dlg.FileName)
             ElseIf s_Temp = "CSV" Then
                 xls.Save(dlg.FileName, TFileFormats.Text, ";"c)
-                If OpenFile = True Then System.Diagnostics.Process.Start(dlg.FileName)
+                If OpenFile = True Then OpenWithProgram(dlg.FileName)
             ElseIf s_Temp = "TXT" Then
                 ' .txt is written the same way as .csv, separated by semicolons.
                 xls.Save(dlg.FileName, TFileFormats.Text, ";"c)
-                If OpenFile = True Then System.Diagnostics.Process.Start(dlg.FileName)
+                If OpenFile = True Then OpenWithProgram(dlg.FileName)
             Else
                 MsgBox("Dateityp wird nicht unterstützt.", MsgBoxStyle.Critical)
                 Exit Sub
@@ -300,6 +300,18 @@ Public Class clsXLSLib
 
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Hands a written file to the desktop's program for it. Mono's Process.Start fails for a
+    ''' document ("Access denied") before it reaches xdg-open, so on Unix xdg-open is started here.
+    ''' </summary>
+    Private Sub OpenWithProgram(ByVal path As String)
+        If Environment.OSVersion.Platform = PlatformID.Unix Then
+            System.Diagnostics.Process.Start("xdg-open", """" & path & """")
+        Else
+            System.Diagnostics.Process.Start(path)
+        End If
     End Sub
 
     Private Sub adddata(ByVal xls As ExcelFile, ByVal WithHeaders As Boolean, ByRef d As DataTable)

@@ -18,10 +18,12 @@ Public Class LibraryTests
     Private ReadOnly messages As New List(Of String)
     Private fileName As String
     Private pick As Action(Of Form)
+    Private ticks As Integer
 
     Private Function WithDialogs(Of T)(work As Func(Of T)) As T
         Dim timer As New Timer With {.Interval = 100}
         AddHandler timer.Tick, Sub() Answer()
+        ticks = 0
         timer.Start()
         Try
             Return work()
@@ -31,9 +33,12 @@ Public Class LibraryTests
     End Function
 
     Private Sub Answer()
+        ticks += 1
         For Each form As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible).ToList()
             Dim buttons = form.Controls.OfType(Of Button)()
-            If form.Name = "frmExcelSheets" Then
+            If ticks > 50 Then
+                form.Close() ' a dialog that its answer leaves open fails the test instead of hanging it
+            ElseIf form.Name = "frmExcelSheets" Then
                 pick(form)
             ElseIf form.GetType().Name = "MessageBoxForm" Then
                 messages.Add(CStr(form.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(form)))
@@ -188,6 +193,60 @@ Public Class LibraryTests
         messages.Clear()
         Assert.Null(WithDialogs(Function() New clsXLSLib().Get_Excel(path, False)))
         Assert.Equal(2, messages.Count)
+    End Sub
+
+    <Fact>
+    Public Sub WriteWithFormatAndHeaderChoice()
+        Dim path As String = NewPath("werte.xls")
+        WithDialogs(Function() New clsXLSLib().Write_Excel(path, TFileFormats.Xls, True, Table({"Name", "Zahl"}, {"a", 1}, {"b", 2}, {"x", 9})))
+        Dim sheet As ISheet = New HSSFWorkbook(File.OpenRead(path)).GetSheetAt(0)
+        Assert.Equal("Zahl", sheet.GetRow(0).GetCell(1).StringCellValue)
+        Assert.Equal(1.0, sheet.GetRow(1).GetCell(1).NumericCellValue)
+
+        WithDialogs(Function() New clsXLSLib().Write_Excel(path, TFileFormats.Xls, False, Table({"Name", "Zahl"}, {"c", 3}, {"d", DBNull.Value})))
+        sheet = New HSSFWorkbook(File.OpenRead(path)).GetSheetAt(0)
+        Assert.Equal(1, sheet.LastRowNum)
+        Assert.Equal("c", sheet.GetRow(0).GetCell(0).StringCellValue)
+        Assert.Null(sheet.GetRow(1).GetCell(1))
+    End Sub
+
+    <Fact>
+    Public Sub WriteTakesTheFormatFromTheName()
+        Dim data As DataTable = Table({"Name", "Zahl"}, {"a;b", 1})
+        For Each name As String In {"alt.xls", "BOOK.XLSM", "liste.csv"}
+            WithDialogs(Function() New clsXLSLib().Write_Excel(NewPath(name), data))
+        Next
+        Assert.IsType(Of HSSFWorkbook)(WorkbookFactory.Create(NewPath("alt.xls")))
+        Assert.Equal(XSSFWorkbookType.XLSM, CType(WorkbookFactory.Create(NewPath("BOOK.XLSM")), XSSFWorkbook).WorkbookType)
+        Assert.Equal({"Name;Zahl", """a;b"";1"}, File.ReadAllLines(NewPath("liste.csv")))
+    End Sub
+
+    <Fact>
+    Public Sub SaveDialogNamesFileAndFormat()
+        ' A stand-in for xdg-open notes which file it was handed.
+        Dim bin As String = Directory.CreateDirectory(NewPath("bin")).FullName
+        File.WriteAllText(IO.Path.Combine(bin, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$1"" > """ & bin & "/handed""" & vbLf)
+        Process.Start("chmod", "+x " & bin & "/xdg-open").WaitForExit()
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & Environment.GetEnvironmentVariable("PATH"))
+        Dim data As DataTable = Table({"Name", "Zahl"}, {"a", 1})
+        fileName = NewPath("liste.txt")
+        WithDialogs(Function() New clsXLSLib().Write_Excel(data, True))
+        Assert.Equal({"Name;Zahl", "a;1"}, File.ReadAllLines(fileName))
+        Dim waited As Integer = 0
+        While Not File.Exists(bin & "/handed") AndAlso waited < 50
+            Threading.Thread.Sleep(100)
+            waited += 1
+        End While
+        Assert.Equal(fileName, File.ReadAllText(bin & "/handed").Trim())
+
+        fileName = NewPath("liste.pdf")
+        WithDialogs(Function() New clsXLSLib().Write_Excel(data))
+        Assert.Equal({"Dateityp wird nicht unterstützt."}, messages)
+        Assert.False(File.Exists(fileName))
+
+        fileName = Nothing
+        WithDialogs(Function() New clsXLSLib().Write_Excel(data))
+        Assert.Single(Directory.GetFiles(folder))
     End Sub
 
 End Class
