@@ -220,9 +220,10 @@ Namespace FlexCel.XlsAdapter
             End If
             If format = TFileFormats.Text Then
                 Dim lines As New List(Of String)
+                Dim columns As Integer = ColCount
                 For row As Integer = 1 To RowCount
                     Dim texts As New List(Of String)
-                    For col As Integer = 1 To ColCount
+                    For col As Integer = 1 To columns
                         Dim text As String = GetStringFromCell(row, col).Value
                         If text.IndexOfAny({delimiter, """"c, ControlChars.Cr, ControlChars.Lf}) >= 0 Then
                             text = """" & text.Replace("""", """""") & """"
@@ -253,8 +254,8 @@ Namespace FlexCel.XlsAdapter
                             Case CellType.Boolean : newCell.SetCellValue(cell.BooleanCellValue)
                             Case CellType.Formula : newCell.SetCellFormula(cell.CellFormula)
                         End Select
-                        Dim numberFormat As String = cell.CellStyle.GetDataFormatString()
                         If cell.CellStyle.DataFormat = 0 Then Continue For
+                        Dim numberFormat As String = cell.CellStyle.GetDataFormatString()
                         If Not styles.ContainsKey(numberFormat) Then
                             styles(numberFormat) = target.CreateCellStyle()
                             styles(numberFormat).DataFormat = target.CreateDataFormat().GetFormat(numberFormat)
