@@ -11,8 +11,8 @@ Public Class clsXLSLib
 
 
     ''' <summary>
-    ''' Every Get_Excel call on this instance fills this same table, so columns and rows carry over
-    ''' between calls.
+    ''' The table of the last Get_Excel call. Every import starts a new one, so a table returned
+    ''' earlier stays as it was.
     ''' </summary>
     Dim dt As DataTable = New DataTable
     Dim xls As New XlsFile(False)
@@ -26,7 +26,7 @@ Public Class clsXLSLib
             If Filename = "" Then
 
                 Dim dlg As OpenFileDialog = New OpenFileDialog
-                dlg.DefaultExt.Insert(0, "*.xlsx") ' Set a default extension for the file
+                dlg.DefaultExt = "xlsx" ' Set a default extension for the file
                 dlg.Filter = "Excel-Dateien (*.xlsx;*.xlsm;*.xls)|*.xlsx;*.xlsm;*.xls|Text-Dateien (*.txt)|*.txt|Alle Dateien (*.*)|*.*"
                 dlg.ShowDialog() ' show the "Open file" dialog
                 Filename = dlg.FileName()  ' get the selected filename from the dialog
@@ -70,11 +70,13 @@ Public Class clsXLSLib
                             ImportFile(x.chkheader.Checked, x.chkformatiert.Checked, dt, i)
                         End If
                     Next
+                    x.Dispose()
 
                     Return dt
 
 
                 Else
+                    x.Dispose()
                     Return Nothing
                 End If
             Else
@@ -101,6 +103,8 @@ Public Class clsXLSLib
 
             Dim startrow As Integer = 1
 
+            ' A new table, so that the columns of an earlier import do not clash with these.
+            data = New DataTable
             ' Load mode turns off notifications and constraint checks while rows are added. The
             ' Finally always turns them back on, even when a column add fails.
             data.BeginLoadData()

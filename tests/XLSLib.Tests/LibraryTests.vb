@@ -118,7 +118,9 @@ Public Class LibraryTests
     Public Sub WrittenWorkbookReadsBack()
         Dim path As String = NewPath("table.xlsx")
         WithDialogs(Function() New clsXLSLib().Write_Excel(path, Table({"Name", "Ort", "Nummer"}, {"a", "b", "c"}, {"d", Nothing, "f"})))
-        Dim read As DataTable = WithDialogs(Function() New clsXLSLib().Get_Excel(path, False))
+        Dim library As New clsXLSLib()
+        WithDialogs(Function() library.Get_Excel(path, False))
+        Dim read As DataTable = WithDialogs(Function() library.Get_Excel(path, False)) ' a second read on one instance
         Assert.Equal({"Name", "Ort", "Nummer"}, Names(read))
         Assert.Equal({({"a", "b", "c"}), ({"d", "", "f"})}, Texts(read))
     End Sub
