@@ -261,7 +261,7 @@ Public Class clsXLSLib
 
         Try
             Dim dlg = New SaveFileDialog()
-            dlg.DefaultExt.Insert(0, "*.xlsx")
+            dlg.DefaultExt = "xlsx"
             dlg.Filter = "Excel-Arbeitsmappe (*xlsx)|*.xlsx|Excel 97-2003|*.xls|CSV-Datei (*.csv)|*.csv|Text-Datei (*.txt)|*.txt"
 
             dlg.ShowDialog()
