@@ -54,10 +54,9 @@ Public Class frmExcelSheets
     End Sub
 
     ''' <summary>
-    ''' This handles DoubleClick despite its name, so a double-click picks the item and confirms
-    ''' like OK.
+    ''' A double-click picks the item and confirms like OK.
     ''' </summary>
-    Private Sub lstSheets_SelectedIndexChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lstSheets.DoubleClick
+    Private Sub lstSheets_DoubleClick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles lstSheets.DoubleClick
         BtnOK_Click(sender, e)
     End Sub
 
