@@ -16,7 +16,6 @@ Public Class clsXLSLib
     ''' </summary>
     Dim dt As DataTable = New DataTable
     Dim xls As New XlsFile(False)
-    Dim xlsfile As ExcelFile
 
     Public Function Get_Excel(ByVal Filename As String, Optional Select_Sheets As Boolean = True) As DataTable
         'Daten aus Excel in 
@@ -42,10 +41,9 @@ Public Class clsXLSLib
                 x.chkformatiert.Checked = True
                 x.chkheader.Checked = True
 
-                xlsfile = xls
-                For i As Integer = 1 To xlsfile.SheetCount
+                For i As Integer = 1 To xls.SheetCount
                     ' if you want to get the sheets in a listbox:
-                    x.lstSheets.Items.Add(xlsfile.GetSheetName(i))
+                    x.lstSheets.Items.Add(xls.GetSheetName(i))
                 Next
                 ' if you want to open the first sheet by default, so the listbox
                 ' will not only display the sheets but it will also select the first one:
@@ -63,10 +61,10 @@ Public Class clsXLSLib
                 ' if you want to get the selected sheet:
                 If x.DialogResult = DialogResult.OK Then
                     ' repeat the loop through the sheets and when it finds the selected one, import it
-                    For i As Integer = 1 To xlsfile.SheetCount
+                    For i As Integer = 1 To xls.SheetCount
 
                         ' Sheet names in a workbook are unique, so at most one sheet is imported.
-                        If xlsfile.GetSheetName(i) = x.lstSheets.SelectedItem Then
+                        If xls.GetSheetName(i) = x.lstSheets.SelectedItem Then
                             ImportFile(x.chkheader.Checked, x.chkformatiert.Checked, dt, i)
                         End If
                     Next
