@@ -152,12 +152,12 @@ Public Class clsXLSLib
                             Dim o As Object = xls.GetCellValueIndexed(i, j, XF)
                             ' A formula cell comes back as TFormula, and its computed Result is
                             ' stored rather than the formula text.
-                            Dim txt As TFormula = TryCast(o, TFormula)
-                            If txt Is Nothing Then
+                            Dim formula As TFormula = TryCast(o, TFormula)
+                            If formula Is Nothing Then
                                 rowData(col - 1) = Convert.ToString(o)
                                 Continue For
                             End If
-                            rowData(col - 1) = Convert.ToString(txt.Result)
+                            rowData(col - 1) = Convert.ToString(formula.Result)
                         End If
 
 
