@@ -213,34 +213,33 @@ Public Class clsXLSLib
 
             adddata(xls, True, daten)
 
-            Dim s_Temp As String
-            Dim s_ext As TFileFormats
-            s_Temp = Filename
-            s_Temp = UCase(s_Temp)
+            Dim upperName As String
+            Dim fileFormat As TFileFormats
+            upperName = UCase(Filename)
             ' Order matters. ".XLSX" and ".XLSM" also contain ".XLS", so a later match overrides
             ' it: "BOOK.XLSM" ends as Xlsm.
-            If s_Temp.IndexOf(".XLS") > 0 Then
-                s_ext = TFileFormats.Xls
+            If upperName.IndexOf(".XLS") > 0 Then
+                fileFormat = TFileFormats.Xls
             End If
 
 
-            If s_Temp.IndexOf(".XLSX") > 0 Then
-                s_ext = TFileFormats.Xlsx
+            If upperName.IndexOf(".XLSX") > 0 Then
+                fileFormat = TFileFormats.Xlsx
             End If
 
-            If s_Temp.IndexOf(".XLSM") > 0 Then
-                s_ext = TFileFormats.Xlsm
+            If upperName.IndexOf(".XLSM") > 0 Then
+                fileFormat = TFileFormats.Xlsm
             End If
 
-            If s_Temp.IndexOf(".CSV") > 0 Then
-                s_ext = TFileFormats.Text
+            If upperName.IndexOf(".CSV") > 0 Then
+                fileFormat = TFileFormats.Text
             End If
 
-            If s_ext = TFileFormats.Text Then
+            If fileFormat = TFileFormats.Text Then
                 ' bei CSV muss das Trennzeichen definiert werden.
-                xls.Save(Filename, s_ext, ";"c)
+                xls.Save(Filename, fileFormat, ";"c)
             Else
-                xls.Save(Filename, s_ext)
+                xls.Save(Filename, fileFormat)
             End If
 
         Catch ex As Exception
@@ -270,21 +269,21 @@ Public Class clsXLSLib
             Dim xls As ExcelFile = New XlsFile(True)
 
             adddata(xls, True, daten)
-            Dim s_Temp As String
-            s_Temp = UCase(GetExtension(dlg.FileName))
-            If s_Temp = "XLSX" Then
+            Dim extension As String
+            extension = UCase(GetExtension(dlg.FileName))
+            If extension = "XLSX" Then
                 xls.Save(dlg.FileName, TFileFormats.Xlsx)
                 If OpenFile = True Then OpenWithProgram(dlg.FileName)
-            ElseIf s_Temp = "XLSM" Then
+            ElseIf extension = "XLSM" Then
                 xls.Save(dlg.FileName, TFileFormats.Xlsm)
                 If OpenFile = True Then OpenWithProgram(dlg.FileName)
-            ElseIf s_Temp = "XLS" Then
+            ElseIf extension = "XLS" Then
                 xls.Save(dlg.FileName, TFileFormats.Xls)
                 If OpenFile = True Then OpenWithProgram(dlg.FileName)
-            ElseIf s_Temp = "CSV" Then
+            ElseIf extension = "CSV" Then
                 xls.Save(dlg.FileName, TFileFormats.Text, ";"c)
                 If OpenFile = True Then OpenWithProgram(dlg.FileName)
-            ElseIf s_Temp = "TXT" Then
+            ElseIf extension = "TXT" Then
                 ' .txt is written the same way as .csv, separated by semicolons.
                 xls.Save(dlg.FileName, TFileFormats.Text, ";"c)
                 If OpenFile = True Then OpenWithProgram(dlg.FileName)
